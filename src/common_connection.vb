@@ -158,7 +158,7 @@ Module common_connection
         End Try
     End Function
     Public Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim sb As StringBuilder = New StringBuilder()
+        Dim sb As StringBuilder = New StringBuilder(255) ' one block: Mono copies the value back into the last block only
         sb.Append(Space(255))
         Dim lreturn As Integer = sb.Capacity()
         If key.ToUpper = "PASSWORD" Then
