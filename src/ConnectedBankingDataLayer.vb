@@ -39,6 +39,7 @@ Public Class ConnectedBankingDataLayer
             End If
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "dashBoardDataLayer", "CreateAccObject", True)
+            Throw
         End Try
     End Sub
 

@@ -128,6 +128,7 @@ Module common_connection
             End If
 
         End If
+        If Not regkey Is Nothing Then regkey.Close()
         If System.IO.File.Exists(iniPath) Then
             If readIniValue(iniPath, "LOCAL", "dsenabled") = "1" Then
                 getBlowFishValue("D", "testttt")
