@@ -19,7 +19,7 @@ Public Class ConnectedBankingDataLayer
             Call initializeConnectionObject(prdname)
             ' The connection opens the database named in the local DBNAME setting, not the
             ' baseDbName chosen below, so the two can differ.
-            maindbname = CType(getLocalData("DBNAME", "LOCAL"), String)
+            maindbname = getLocalData("DBNAME", "LOCAL")
 
             objCn = New classConnection(maindbname, isClientOffline)
             ' Database names depend only on the product name. Any name other than the two
@@ -86,12 +86,11 @@ Public Class ConnectedBankingDataLayer
         Return CStr(getLocalData("GFTSERVER", "LOCAL"))
     End Function
     Function GetLocalDataValue(strKey As Object) As String
-        Return CStr(getLocalData(CStr(strKey), "LOCAL"))
+        Return CStr(getLocalData(strKey, "LOCAL"))
     End Function
 
     Function GetEncryptedIdentityValue(strIdentity As String) As String
-        Dim md5Encrypt As MD5 = New MD5()
-        Return md5Encrypt.DigestStrToHexStr(strIdentity)
+        Return New MD5().DigestStrToHexStr(strIdentity)
     End Function
     Function ReadIniValueFromPath(iniPath As String, section As String, key As String) As String
         Return readIniValue(iniPath, section, key)

@@ -44,7 +44,7 @@ Module ModEncrypt
             For i = 1 To Len(strtext)
                 c = Asc(Mid(strtext, i, 1))
                 c = c + Asc(Mid(strpwd, i Mod Len(strpwd) + 1, 1))
-                strout = strout & Chr(c And 255).ToString
+                strout = strout & Chr(c And 255)
             Next
         Else
             strout = strtext
