@@ -161,12 +161,12 @@ Module common_connection
     Public Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
         Dim sb As StringBuilder = New StringBuilder(255) ' one block: Mono copies the value back into the last block only
         sb.Append(Space(255))
-        Dim lreturn As Integer = sb.Capacity()
+        Dim bufferSize As Integer = sb.Capacity()
         If key.ToUpper = "PASSWORD" Then
             key = "pwassword"
         End If
-        GetPrivateProfileString(section, key, "", sb, lreturn, iniPath)
-        Return Trim(Left$(sb.ToString, lreturn))
+        GetPrivateProfileString(section, key, "", sb, bufferSize, iniPath)
+        Return Trim(Left$(sb.ToString, bufferSize))
     End Function
     Public Function writeIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String, ByVal value As String) As String
         WritePrivateProfileString(section, key, value, iniPath)
